@@ -755,7 +755,7 @@ Public Class  ACE
 			' one is replaced by an ACE wrapper.
 			privColObj.CopyTo(array, index)
 			Dim nCtr As Integer
-			For nCtr = 0 To array.Length - 1
+			For nCtr = index To index + privColObj.Count - 1
                 array.SetValue(New ACE(CType(array.GetValue(nCtr), System.Management.ManagementObject)), nCtr)
 			Next nCtr
 		End Sub

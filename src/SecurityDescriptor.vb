@@ -615,8 +615,8 @@ Public Class SecurityDescriptor
         Public Overridable Sub CopyTo(ByVal array As System.Array, ByVal index As Integer) Implements ICollection.CopyTo
             Me.privColObj.CopyTo(array, index)
             Dim nCtr As Integer
-            nCtr = 0
-            Do While (nCtr < array.Length)
+            nCtr = index
+            Do While (nCtr < (index + Me.privColObj.Count))
                 array.SetValue(New SecurityDescriptor(CType(array.GetValue(nCtr),System.Management.ManagementObject)), nCtr)
                 nCtr = (nCtr + 1)
             Loop

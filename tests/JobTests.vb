@@ -135,11 +135,13 @@ Public Class JobTests
             Assert.Equal(2, found.Cast(Of ACE)().Count(Function(a) a.AccessMask = 5001 OrElse a.AccessMask = 5002))
         Next
         Assert.Equal(ACE.AceTypeValues.NULL_ENUM_VALUE, ACE.GetInstances("AccessMask = 5001", {"AccessMask"}).Cast(Of ACE)().Single().AceType)
-        Dim copied(1) As Object
-        ACE.GetInstances(condition).CopyTo(copied, 0)
-        Dim first As ACE = CType(copied(0), ACE)
-        first.AceFlags = 5003
-        Assert.Equal(5003UI, New ACE(first.Path).AceFlags)
+        Dim copied() As Object = {"kept", Nothing, Nothing, Nothing}
+        ACE.GetInstances(condition).CopyTo(copied, 1)
+        Assert.Equal("kept", CStr(copied(0)))
+        For Each copy As ACE In copied.Skip(1).Take(2)
+            copy.AceFlags = 5003
+            Assert.Equal(5003UI, New ACE(copy.Path).AceFlags)
+        Next
 
         SavedDescriptor(5101).Owner = NewTrustee("owner 5")
         SavedDescriptor(5102)
@@ -151,10 +153,12 @@ Public Class JobTests
             Assert.Equal(2, found.Cast(Of SecurityDescriptor)().Count(Function(d) d.ControlFlags = 5101 OrElse d.ControlFlags = 5102))
         Next
         Assert.Null(SecurityDescriptor.GetInstances("ControlFlags = 5101", {"ControlFlags"}).Cast(Of SecurityDescriptor)().Single().Owner)
-        SecurityDescriptor.GetInstances(condition).CopyTo(copied, 0)
-        Dim firstDescriptor As SecurityDescriptor = CType(copied(0), SecurityDescriptor)
-        firstDescriptor.Group = NewTrustee("group 5")
-        Assert.Equal("group 5", CStr(New SecurityDescriptor(firstDescriptor.Path).Group("Name")))
+        SecurityDescriptor.GetInstances(condition).CopyTo(copied, 1)
+        Assert.Equal("kept", CStr(copied(0)))
+        For Each copy As SecurityDescriptor In copied.Skip(1).Take(2)
+            copy.Group = NewTrustee("group 5")
+            Assert.Equal("group 5", CStr(New SecurityDescriptor(copy.Path).Group("Name")))
+        Next
     End Sub
 
     <Fact>
