@@ -346,7 +346,7 @@ Public Class  ACE
                 ' A missing AceType is reported as 3, NULL_ENUM_VALUE, never as 0, because 0 is
                 ' Access_Allowed. The setter reverses this, so reading a missing value and writing
                 ' it back keeps the property null.
-                Return CType(System.Convert.ToInt32(3), AceTypeValues)
+                Return AceTypeValues.NULL_ENUM_VALUE
             Else
                 Return CType(System.Convert.ToInt32(curObj.GetPropertyValue("AceType")), AceTypeValues)
             End If
