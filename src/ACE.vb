@@ -263,7 +263,7 @@ Public Class  ACE
 			If (curObj.GetPropertyValue("AccessMask") Is Nothing) Then
 				' A missing AccessMask reads as 0, the same as a mask with no bits set. Use
 				' IsAccessMaskNull to tell the two apart.
-				Return System.Convert.ToUInt32(0)
+				Return 0
 			Else
 				Return CType(curObj.GetPropertyValue("AccessMask"),UInteger)
 			End If
@@ -304,7 +304,7 @@ Public Class  ACE
 	Public Property AceFlags() As UInteger
 		Get
 			If (curObj.GetPropertyValue("AceFlags") Is Nothing) Then
-				Return System.Convert.ToUInt32(0)
+				Return 0
 			Else
 				Return CType(curObj.GetPropertyValue("AceFlags"),UInteger)
 			End If
@@ -606,9 +606,7 @@ Public Class  ACE
 
 	'++++++  Helper Method to extract Path ++++++
     Private Shared Function ConstructPath() As String
-		Dim strRet As String
-		strRet = "root\CimV2:Win32_ACE"
-		Return strRet
+		Return "root\CimV2:Win32_ACE"
 	End Function
 
 	'++++++ Initializes the object - Called from the constructors + ++++++

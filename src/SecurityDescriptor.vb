@@ -249,7 +249,7 @@ Public Class SecurityDescriptor
             If (Me.curObj("ControlFlags") Is Nothing) Then
                 ' A missing value reads as 0, the same as a real zero. Use IsControlFlagsNull
                 ' to tell the two apart.
-                Return System.Convert.ToUInt32(0)
+                Return 0
             Else
                 Return CType(Me.curObj("ControlFlags"),UInt32)
             End If
@@ -460,8 +460,7 @@ Public Class SecurityDescriptor
     End Sub
     
     Private Shared Function ConstructPath() As String
-        Dim strRet As String = "root\CimV2:Win32_SecurityDescriptor"
-        Return strRet
+        Return "root\CimV2:Win32_SecurityDescriptor"
     End Function
     
     ''' <summary>
